@@ -320,12 +320,12 @@ Public Class frmMain
             oFileDialog.FileName = "AscomZip-" & IIf(UserName = "", "", UserName & "-") & sSuffix
 
             oFileDialog.RestoreDirectory = True
-            oFileDialog.InitialDirectory = GetSetting(g_sAppName, "ZipLogs", "LastPath", GetMyWorkDir())
+            oFileDialog.InitialDirectory = g_Settings.ReadSetting("ZipLogs", "LastPath", GetMyWorkDir())
 
             Try
                 If (oFileDialog.ShowDialog() = Windows.Forms.DialogResult.OK) Then
 
-                    g_Settings.SetSetting("ZipLogs", "LastPath", oFileDialog.FileName)
+                    g_Settings.SetSetting("ZipLogs", "LastPath", Path.GetDirectoryName(oFileDialog.FileName))
 
                     oZipFile = New C1.C1Zip.C1ZipFile(oFileDialog.FileName)
                     For Each lvItem In lvwFileList.Items
@@ -367,7 +367,7 @@ Public Class frmMain
         For Each lvItem In lvwFileList.SelectedItems
             sFile = lvItem.Tag
             ' Each selected file opens in its own Notepad window.
-            Diagnostics.Process.Start("notepad.exe", sFile)
+            Diagnostics.Process.Start("notepad.exe", """" & sFile & """")
         Next
     End Sub
 
