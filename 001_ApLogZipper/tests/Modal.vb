@@ -32,7 +32,7 @@ Public Class Modal
         Assert.Equal(0, nUnanswered)
     End Sub
 
-    ''' <summary>Reads a message box's text into the list, then closes it.</summary>
+    ''' <summary>Reads a message box's text (Mono's message box form keeps it in msgbox_text) into the list, then closes it.</summary>
     Public Shared Function Message(oTexts As List(Of String)) As Action(Of Form)
         Return Sub(dlg)
                    oTexts.Add(CStr(dlg.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(dlg)))
