@@ -28,18 +28,30 @@ Public Class RulesTests
         Assert.Equal("5", oReader.ReadSetting("ZipLogs", "Username", "5"))
     End Sub
 
-    <Fact>
-    Public Sub LogManager_LaysOutAndNumbersLines()
+    Private ReadOnly Property LogFile As String
+        Get
+            Return Path.Combine(m_sDir, "log.txt")
+        End Get
+    End Property
+
+    ''' <summary>A log named log.txt in the test's folder, with the prefix Test, opened.</summary>
+    Private Function OpenLog() As classLogManager
         Dim oLog As New classLogManager()
         oLog.Directory = m_sDir
         oLog.Filename = "log.txt"
         oLog.FilenamePreFix = "Test"
         oLog.OpenLogFile()
+        Return oLog
+    End Function
+
+    <Fact>
+    Public Sub LogManager_LaysOutAndNumbersLines()
+        Dim oLog As classLogManager = OpenLog()
         oLog.WriteLogFile(classLogManager.LogLevel.LogWarning, 42, "Mount", "slew done")
         oLog.WriteLogFile(CType(9, classLogManager.LogLevel), 7, "A-Very-Long-Device-Name", "x")
         oLog.CloseLogFile()
 
-        Dim aLines() As String = File.ReadAllLines(Path.Combine(m_sDir, "log.txt"))
+        Dim aLines() As String = File.ReadAllLines(LogFile)
         Assert.Equal(6, aLines.Length)
         Assert.StartsWith("0000002 # Test Log Starting: ", aLines(1))
         Assert.Matches("^0000003 \d{4}-\d\d-\d\d \d\d:\d\d:\d\d\.\d{3}:    Warning,           Mount,       42, slew done$", aLines(2))
@@ -50,14 +62,11 @@ Public Class RulesTests
 
     <Fact>
     Public Sub LogManager_DisabledWritesNothing()
-        Dim oLog As New classLogManager()
-        oLog.Directory = m_sDir
-        oLog.Filename = "log.txt"
-        oLog.OpenLogFile()
+        Dim oLog As classLogManager = OpenLog()
         oLog.EnableLogging = False
         oLog.WriteLogFile(classLogManager.LogLevel.LogFatal, 1, "Mount", "lost")
 
-        Assert.Equal(2, File.ReadAllLines(Path.Combine(m_sDir, "log.txt")).Length)
+        Assert.Equal(2, File.ReadAllLines(LogFile).Length)
         oLog.CloseLogFile()
     End Sub
 
