@@ -338,7 +338,7 @@ Public Class frmMain
 
                     sStripped = StripFileName(oFileDialog.FileName)
                     ' Opens Explorer on the folder part of the chosen path.
-                    Diagnostics.Process.Start("explorer.exe", oFileDialog.FileName.Substring(0, oFileDialog.FileName.Length - sStripped.Length))
+                    Diagnostics.Process.Start("explorer.exe", """" & oFileDialog.FileName.Substring(0, oFileDialog.FileName.Length - sStripped.Length) & """")
 
                 End If
             Catch ex As Exception

@@ -40,10 +40,10 @@ Public Class Modal
                End Sub
     End Function
 
-    ''' <summary>Types a file name into a Save dialog and presses Save.</summary>
+    ''' <summary>Types a file name into a Save dialog, unless it is Nothing, and presses Save.</summary>
     Public Shared Function SaveAs(sFile As String) As Action(Of Form)
         Return Sub(dlg)
-                   AllControls(dlg).OfType(Of ComboBox).Single(Function(x) x.GetType() Is GetType(ComboBox) AndAlso x.DropDownStyle = ComboBoxStyle.DropDown).Text = sFile
+                   If sFile IsNot Nothing Then AllControls(dlg).OfType(Of ComboBox).Single(Function(x) x.GetType() Is GetType(ComboBox) AndAlso x.DropDownStyle = ComboBoxStyle.DropDown).Text = sFile
                    ClickButton(dlg, "Save")
                End Sub
     End Function

@@ -43,6 +43,11 @@ Public Class ZipTests
         Dim oSaveIn As New List(Of String)
 
         Using oExplorer As New Recorder("explorer.exe")
+            ' The first dialog, accepted as it opens, saves in the work folder the program builds with backslashes.
+            Modal.Answer(AddressOf f.btnZipFiles.PerformClick, Modal.SaveAs(Nothing))
+            Assert.Single(Directory.GetFiles(Folders.AscomDir, "AscomZip-Ann-*.zip"))
+            Assert.Equal({GetMyWorkDir() & "/"}, oExplorer.Calls(1))
+
             Modal.Answer(AddressOf f.btnZipFiles.PerformClick, Modal.SaveAs(sZip))
 
             Using oArchive As ZipArchive = ZipFile.OpenRead(sZip)
@@ -50,7 +55,7 @@ Public Class ZipTests
                 Assert.Equal("log line", New StreamReader(oArchive.Entries(1).Open()).ReadToEnd())
             End Using
             Assert.Equal(m_sZipDir, New classXmlProxy(Folders.SettingsFile).ReadSetting("ZipLogs", "LastPath"))
-            Assert.Equal({m_sZipDir & "/"}, oExplorer.Calls(1))
+            Assert.Equal({GetMyWorkDir() & "/", m_sZipDir & "/"}, oExplorer.Calls(2))
 
             Modal.Answer(AddressOf f.btnZipFiles.PerformClick, Modal.SaveIn(oSaveIn))
         End Using
