@@ -35,7 +35,12 @@ Public Class Form1
 
         ' command-line syntax: If neither '-t' or '-f' is given, default to '-t' (Telescope)
         If bDoTele Or Not bDoFoc Then
-            Dim o As Object = CreateObject("AstroPhysicsV2.Telescope")
+            Dim o As Object = Nothing
+            ' A driver that is not registered throws here, and o stays Nothing.
+            Try
+                o = CreateObject("AstroPhysicsV2.Telescope")
+            Catch ex As Exception
+            End Try
 
             If o Is Nothing Then
                 MsgBox("Unable to create Astro-Physics Telescope instance!", MsgBoxStyle.MsgBoxSetForeground)
@@ -47,7 +52,11 @@ Public Class Form1
 
         ' With both switches, the telescope dialog opens first and the focuser dialog follows.
         If bDoFoc Then
-            Dim o As Object = CreateObject("AstroPhysicsV2.Focuser")
+            Dim o As Object = Nothing
+            Try
+                o = CreateObject("AstroPhysicsV2.Focuser")
+            Catch ex As Exception
+            End Try
 
             If o Is Nothing Then
                 MsgBox("Unable to create Astro-Physics Focuser instance!", MsgBoxStyle.MsgBoxSetForeground)

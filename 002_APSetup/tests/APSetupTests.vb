@@ -29,12 +29,26 @@ Public Class APSetupTests
         Assert.Equal({"APSetup"}, Run("-t -x"))
     End Sub
 
+    <Fact>
+    Public Sub DriverNotRegistered_SaysSoForEachAndEnds()
+        Dim sDir As String = Path.Combine(Path.GetTempPath(), "apsetup-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(sDir)
+        Try
+            ' Without the driver's classes beside it, CreateObject finds neither.
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "APSetup.exe"), Path.Combine(sDir, "APSetup.exe"))
+            Assert.Equal({"APSetup", "APSetup"}, Run("-t -f", sDir))
+        Finally
+            Directory.Delete(sDir, True)
+        End Try
+    End Sub
+
     ''' <summary>
-    ''' The titles of the windows shown, in the order they came; fails unless the program ends by
-    ''' itself once they are closed. Every wait is bounded, and the program is ended at the last.
+    ''' The titles of the windows that APSetup.exe in sDir (by default the test's own folder) shows,
+    ''' in the order they came; fails unless the program ends by itself once they are closed. Every
+    ''' wait is bounded, and the program is ended at the last.
     ''' </summary>
-    Private Shared Function Run(sOptions As String) As List(Of String)
-        Dim sExe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "APSetup.exe")
+    Private Shared Function Run(sOptions As String, Optional sDir As String = Nothing) As List(Of String)
+        Dim sExe As String = Path.Combine(If(sDir, AppDomain.CurrentDomain.BaseDirectory), "APSetup.exe")
         Dim oProc As Process = Process.Start(New ProcessStartInfo("mono", """" & sExe & """ " & sOptions) With {.UseShellExecute = False})
         Dim oShown As New List(Of String)
         Dim oWatch As Stopwatch = Stopwatch.StartNew()
