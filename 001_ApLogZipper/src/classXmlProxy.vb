@@ -263,7 +263,8 @@ Public Class classXmlProxy
                     ' The root name is kept lower-cased, so a later Save writes the root element
                     ' in lower case.
                     m_sRootTitle = xtr.LocalName.ToLower()
-                    blnKeepDoingCats = True
+                    ' An empty root element has no end element.
+                    blnKeepDoingCats = Not xtr.IsEmptyElement
                     While blnKeepDoingCats
                         If Not xtr.Read() Then
                             xtr.Close()
@@ -274,7 +275,7 @@ Public Class classXmlProxy
                         Else
                             If (xtr.NodeType = Xml.XmlNodeType.Element) Then  '  Category element
                                 cat = New Category()
-                                cat.sCategoryName = xtr.LocalName
+                                cat.sCategoryName = Xml.XmlConvert.DecodeName(xtr.LocalName)
                                 cat.Settings = New SettingsCollection()
                                 m_Categories.Add(cat)
                                 ' An empty category element has no end element.
@@ -287,22 +288,24 @@ Public Class classXmlProxy
                                     ' Only the end tag named like the category ends it. End tags
                                     ' of setting elements fall to the Else branch and are skipped.
                                     If ((xtr.NodeType = Xml.XmlNodeType.EndElement) _
-                                        And (xtr.LocalName.ToLower() = cat.sCategoryName.ToLower())) Then
+                                        And (Xml.XmlConvert.DecodeName(xtr.LocalName).ToLower() = cat.sCategoryName.ToLower())) Then
                                         '  Finished with this Category
                                         blnKeepDoingVars = False
                                     Else
                                         If (xtr.NodeType = Xml.XmlNodeType.Element) Then  '  Setting Value element
                                             st = New Setting()
-                                            st.sVarName = xtr.LocalName
-                                            ' Skips forward to the first text node. Save never
-                                            ' writes a setting whose value is "", so each setting
-                                            ' in a file it wrote has one.
-                                            Do
-                                                If Not xtr.Read() Then
-                                                    xtr.Close()
-                                                    Return False
-                                                End If
-                                            Loop Until (xtr.NodeType = Xml.XmlNodeType.Text)
+                                            st.sVarName = Xml.XmlConvert.DecodeName(xtr.LocalName)
+                                            ' Skips forward to the setting's text node, or to its
+                                            ' end tag when it is empty. An empty element, or an
+                                            ' empty one with an end tag, gives the value "".
+                                            If Not xtr.IsEmptyElement Then
+                                                Do
+                                                    If Not xtr.Read() Then
+                                                        xtr.Close()
+                                                        Return False
+                                                    End If
+                                                Loop Until (xtr.NodeType = Xml.XmlNodeType.Text) Or (xtr.NodeType = Xml.XmlNodeType.EndElement)
+                                            End If
                                             '  Setting Value data
                                             st.sValue = xtr.Value
                                             cat.Settings.Add(st)
@@ -312,6 +315,9 @@ Public Class classXmlProxy
                             End If
                         End If
                     End While
+                    ' The loop above ends on the root's end tag, so the whole file has been read.
+                    xtr.Close()
+                    Return True
                 ElseIf (xtr.NodeType = Xml.XmlNodeType.Comment) Then
                     ' The comment is kept so Save can write it back before the root element.
                     m_sComment = xtr.Value
@@ -338,26 +344,33 @@ Public Class classXmlProxy
         ' With a Nothing encoding, XmlTextWriter writes UTF-8 and omits the encoding attribute. An
         ' existing file is overwritten.
         Dim xtw As New Xml.XmlTextWriter(sFileName, Nothing)
-        xtw.Indentation = 1
-        xtw.IndentChar = Chr(9)
-        xtw.Formatting = Xml.Formatting.Indented
-        xtw.WriteStartDocument()
-        If (m_sComment <> "") Then xtw.WriteComment(m_sComment)
-        xtw.WriteStartElement(m_sRootTitle)
-        For Each cat As Category In m_Categories
-            xtw.WriteStartElement(cat.sCategoryName)
-            For Each st As Setting In cat.Settings
-                ' Empty values are not written, so after a reload the setting is missing and
-                ' ReadSetting returns its default. E.g. SetSetting("A", "B", "") and then, after a
-                ' reload, ReadSetting("A", "B", "5") gives "5".
-                If (st.sValue <> "") Then xtw.WriteElementString(st.sVarName, st.sValue)
+        Try
+            xtw.Indentation = 1
+            xtw.IndentChar = Chr(9)
+            xtw.Formatting = Xml.Formatting.Indented
+            xtw.WriteStartDocument()
+            If (m_sComment <> "") Then xtw.WriteComment(m_sComment)
+            xtw.WriteStartElement(m_sRootTitle)
+            For Each cat As Category In m_Categories
+                ' Names are encoded as XML names, so "Main Form" is written as Main_x0020_Form and
+                ' Load decodes it back.
+                xtw.WriteStartElement(Xml.XmlConvert.EncodeLocalName(cat.sCategoryName))
+                For Each st As Setting In cat.Settings
+                    ' Empty values are not written, so after a reload the setting is missing and
+                    ' ReadSetting returns its default. E.g. SetSetting("A", "B", "") and then, after a
+                    ' reload, ReadSetting("A", "B", "5") gives "5".
+                    If (st.sValue <> "") Then xtw.WriteElementString(Xml.XmlConvert.EncodeLocalName(st.sVarName), st.sValue)
+                Next
+                ' A category with no written settings comes out as a self-closing element.
+                xtw.WriteEndElement()
             Next
-            ' A category with no written settings comes out as a self-closing element.
             xtw.WriteEndElement()
-        Next
-        xtw.WriteEndElement()
-        xtw.WriteEndDocument()
-        xtw.Close()
+            xtw.WriteEndDocument()
+        Finally
+            ' The file is released even when writing throws, so a later save can replace it.
+            xtw.Close()
+        End Try
+        Return True
     End Function
 
     ' Accessor properties
@@ -389,9 +402,10 @@ Public Class classXmlProxy
                              ByRef sVarName As String,
                              ByRef sValue As String) As Boolean
         Try
-            ' For an out-of-range nCategory, cat.Settings is Nothing, so the next lines throw and
-            ' False is returned.
+            ' For an out-of-range nCategory, cat.Settings is Nothing, so the next line throws and
+            ' False is returned. An out-of-range nSetting also returns False.
             Dim cat As Category = m_Categories(nCategory)
+            If (nSetting < 0) Or (nSetting >= cat.Settings.Count) Then Return False
             sCategory = cat.sCategoryName
             sVarName = cat.Settings.GetSetting(nSetting).sVarName
             sValue = cat.Settings.GetSetting(nSetting).sValue

@@ -15,7 +15,7 @@ Module modGlobals
 
     ''' <summary>
     ''' Bounds are inclusive, so this holds HA 0..360 by Dec index 0..180 (Dec -90..+90).
-    ''' InitQuickAltAzArray fills only HA 0..359 and Dec -89..+89, so the other cells stay at Alt 0,
+    ''' InitQuickAltAzArray fills HA 0..359 and Dec -90..+90, so only the HA 360 cells stay at Alt 0,
     ''' Az 0.
     ''' </summary>
     Dim _QuickAltAz(360, 180) As AltAz
@@ -388,7 +388,7 @@ Module modGlobals
         Dim dAlt As Double
         Dim nHa As Integer
 
-        For nDec = -89 To 89
+        For nDec = -90 To 90
             For nHa = 0 To 359
                 dAz = 0.0
                 dAlt = 0.0
@@ -605,6 +605,7 @@ Module modGlobals
             End If
         Next i
         lvw.EndUpdate()
+        picControl.Dispose()
         lvw.Refresh()
     End Sub
 

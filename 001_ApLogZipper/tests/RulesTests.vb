@@ -26,6 +26,22 @@ Public Class RulesTests
         Assert.Equal("C:\zips", oReader.ReadSetting("ZipLogs", "lastpath"))
         Assert.DoesNotContain("Username", File.ReadAllText(sFile))
         Assert.Equal("5", oReader.ReadSetting("ZipLogs", "Username", "5"))
+        Assert.True(oReader.Write())
+        Assert.True(oReader.Read())
+    End Sub
+
+    <Fact>
+    Public Sub XmlProxy_NamesWithSpaces_ReadBackWithoutError()
+        Dim sFile As String = Path.Combine(m_sDir, "s.xml")
+        Dim sValue As String = Nothing
+
+        Modal.Answer(Sub()
+                         Dim oWriter As New classXmlProxy(sFile)
+                         oWriter.SetSetting("Main Form", "Left Edge", "100")
+                         sValue = New classXmlProxy(sFile).ReadSetting("Main Form", "Left Edge", "5")
+                     End Sub)
+
+        Assert.Equal("100", sValue)
     End Sub
 
     Private ReadOnly Property LogFile As String
