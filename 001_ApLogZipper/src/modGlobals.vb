@@ -494,7 +494,7 @@ Module modGlobals
     ''' above, about 5.2559. Example: 1000 m gives about 0.887.
     ''' </summary>
     Public Function PressureFactor(ByVal dHeightMeters As Double) As Double
-        Return (1.0 - ((TEMP_LAPSE_RATE * dHeightMeters / 1000.0) / SEA_LEVEL_TEMP)) ^ 5.255876113278518
+        Return (1.0 - ((TEMP_LAPSE_RATE * dHeightMeters / 1000.0) / SEA_LEVEL_TEMP)) ^ ((GRAV_CONST * MOL_WEIGHT_AIR) / (GAS_CONST * TEMP_LAPSE_RATE))
     End Function
 
     Public Function RefractedPoleDeltaInArcSecs(ByVal dSiteLat As Double, ByVal dSiteElevMeters As Double, ByVal dTemperatureC As Double) As Double
