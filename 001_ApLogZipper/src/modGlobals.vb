@@ -182,7 +182,6 @@ Module modGlobals
         ' First see if Maxim is present
         Dim rk As RegistryKey
         Dim sAppGuid As String
-        Dim sAppKey As String
         Dim sAppValue As String
 
         Try
@@ -220,7 +219,6 @@ Module modGlobals
         ' First see if CCDSOFT is present
         Dim rk As RegistryKey
         Dim sAppGuid As String
-        Dim sAppKey As String
         Dim sAppValue As String
 
         Try
@@ -333,9 +331,6 @@ Module modGlobals
     Public Sub CalcAzAlt(ByVal dSiteLat As Double, ByVal dHaDegrees As Double, ByVal dDec As Double, ByRef dAz As Double, ByRef dAlt As Double)
         ' All input AND output is in degrees
         Dim ca As Double
-        Dim sa As Double
-        Dim az As Double
-        Dim calt As Double
         Dim saz As Double
         Dim ch As Double
         Dim sh As Double
